@@ -48,7 +48,7 @@ Public Class AutoLogonForm
 
             ' Registry value names ignore case, so this is the same value that is read as
             ' DefaultUserName.
-            winlogonRegKey.SetValue("DefaultUsername", UsernameTextbox.Text.Trim(), Microsoft.Win32.RegistryValueKind.String)
+            winlogonRegKey.SetValue("DefaultUserName", UsernameTextbox.Text.Trim(), Microsoft.Win32.RegistryValueKind.String)
             ' All three values are trimmed, so spaces at either end of the password are dropped.
             winlogonRegKey.SetValue("DefaultPassword", PasswordTextBox.Text.Trim(), Microsoft.Win32.RegistryValueKind.String)
             winlogonRegKey.SetValue("DefaultDomainName", DomainTextBox.Text.Trim(), Microsoft.Win32.RegistryValueKind.String)
