@@ -350,7 +350,7 @@ Partial Public Class Application
         'load audio framework
         Smx.InitialiseLibrary(___BRDebug.DebugMode, 44100UI)
         ' The dispatcher is captured here because this runs on the UI thread before any await.
-        BootStuffContext = New BSContext With {.Dispatcher = Windows.Threading.Dispatcher.CurrentDispatcher}
+        BootStuffContext = New BSContext With {.Dispatcher = System.Windows.Threading.Dispatcher.CurrentDispatcher}
         With BootStuffContext
             'read settings from file
             .ReadSettings()

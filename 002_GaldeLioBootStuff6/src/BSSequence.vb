@@ -59,7 +59,7 @@ Public Class BSSequence
 
       tests.Add(t)
     Next
-    Tests = New TrulyObservableCollection(Of BSTest)(tests)
+    Me.Tests = New TrulyObservableCollection(Of BSTest)(tests)
   End Sub
 
   Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged

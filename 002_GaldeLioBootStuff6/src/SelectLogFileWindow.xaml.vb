@@ -42,7 +42,7 @@ Public Class SelectLogFileWindow
         Set(value As LogFile)
             If _LogFile Is Nothing OrElse Not _LogFile.Equals(value) Then
                 _LogFile = value
-                NotifyPropertyChanged("LogFile")
+                NotifyPropertyChanged("SelectedLogFile")
             End If
         End Set
     End Property
