@@ -4,7 +4,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-tests=(001_GaldeLioAutoLogon2/tests/GaldeLioAutoLogon2.Tests.vbproj)
+tests=(001_GaldeLioAutoLogon2/tests/GaldeLioAutoLogon2.Tests.vbproj 002_GaldeLioBootStuff6/tests/GaldeLioBootStuff6.Tests.vbproj)
 for project in "${tests[@]}"; do
   dotnet build "$project" -nologo -v q
 done

@@ -1,0 +1,64 @@
+Imports System.Net
+Imports NetSparkleUpdater
+Imports NetSparkleUpdater.Enums
+Imports NetSparkleUpdater.SignatureVerifiers
+
+''' <summary>
+''' BootStuff 6's own classes that run under Mono without WPF, through the built exe: B1's first-run
+''' update track, and B8's lookup of where AutoLogon 2 is installed.
+''' </summary>
+Public Class BootStuffTests
+
+    ''' <summary>Serves the feed on 127.0.0.1 for as many requests as the call makes, and returns its address.</summary>
+    Private Shared Function ServeFeed(feed As String, requests As Integer) As String
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim listener As New HttpListener
+        Dim address = $"http://127.0.0.1:{port}/updates/"
+        listener.Prefixes.Add(address)
+        listener.Start()
+        Task.Run(Sub()
+                     For i = 1 To requests
+                         Dim context = listener.GetContext()
+                         Dim body = Text.Encoding.UTF8.GetBytes(feed)
+                         context.Response.ContentType = "application/xml"
+                         context.Response.OutputStream.Write(body, 0, body.Length)
+                         context.Response.Close()
+                     Next
+                     listener.Close()
+                 End Sub)
+        Return address & "appcast.xml"
+    End Function
+
+    <Fact>
+    Public Async Function B1_FirstRunFindsTheTrackOfTheRunningVersionInTheFeed() As Task
+        Dim running As New Version(6, 0, 0, 0)
+        Dim feed = "<appcast>" &
+                   "<item version=""6.1.0.0"" beta=""false"" url=""http://127.0.0.1/setup.exe""/>" &
+                   "<item version=""6.0.0.0"" beta=""true"" url=""http://127.0.0.1/setup-beta.exe""/>" &
+                   "</appcast>"
+        Using updater As New SparkleUpdater(ServeFeed(feed, 1), New DSAChecker(SecurityMode.Strict, Nothing, "NetSparkle_DSA.pub"))
+            Assert.Equal(NetSparkleHelper.CheckTrackResultEnum.Beta, Await NetSparkleHelper.CheckForCurrentVersionTrackInAppCast(running, updater))
+        End Using
+
+        Using updater As New SparkleUpdater(ServeFeed(feed, 1), New DSAChecker(SecurityMode.Strict, Nothing, "NetSparkle_DSA.pub"))
+            Assert.Equal(NetSparkleHelper.CheckTrackResultEnum.NotFound, Await NetSparkleHelper.CheckForCurrentVersionTrackInAppCast(New Version(5, 9, 0, 0), updater))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub B8_AutoLogonLocationIsReadFromTheRegistryElseTheDefault()
+        Const key As String = "SOFTWARE\PrinoVik\Utils\AutoLogon v2"
+        Assert.Equal("", BRRegistry.ReadString(BRRegistry.HiveConstants.HKEY_LOCAL_MACHINE, key, "AppLocation", ""))
+        Try
+            Using k = Registry.LocalMachine.CreateSubKey(key)
+                k.SetValue("AppLocation", "/opt/AutoLogon2/GaldeLioAutoLogon2.exe")
+            End Using
+            Assert.Equal("/opt/AutoLogon2/GaldeLioAutoLogon2.exe", BRRegistry.ReadString(BRRegistry.HiveConstants.HKEY_LOCAL_MACHINE, key, "AppLocation", ""))
+        Finally
+            Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\PrinoVik", False)
+        End Try
+    End Sub
+End Class
