@@ -55,4 +55,9 @@ Public Class MessageWindow : Implements ComponentModel.INotifyPropertyChanged
         End If
     End Sub
 
+    ''' <summary>The Close button's command (ApplicationCommands.Close has no handler of its own).</summary>
+    Private Sub CloseCommandExecuted(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
+        Close()
+    End Sub
+
 End Class
