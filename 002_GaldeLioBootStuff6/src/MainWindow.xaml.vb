@@ -139,6 +139,7 @@ Public Class MainWindow
             Me.Context.PrimarySequence = clonedContext.PrimarySequence
             Me.Context.AlternateSequence = clonedContext.AlternateSequence
             Me.Context.Settings = clonedContext.Settings
+            Me.Context.NotifyPropertyChanged(NameOf(BSContext.Settings))
             Me.Context.WriteSettings()
 
             StatusCaptionMaxWidth = If(Me.Context.Settings.UseAlternateSequence, 500, 140)
