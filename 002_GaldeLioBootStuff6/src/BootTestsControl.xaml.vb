@@ -37,7 +37,9 @@ Public Class BootTestsControl
             Catch ex As Exception
             End Try
             If SqlSettings Is Nothing Then SqlSettings = New SqlConnectionSettings
+            _loading = True
             SqlPasswordBox.Password = If(SqlSettings.Password, "")
+            _loading = False
             NotifyPropertyChanged(NameOf(BootSequence))
             NotifyPropertyChanged(NameOf(IsAlternate))
             NotifyPropertyChanged(NameOf(SqlSettings))
@@ -121,7 +123,7 @@ Public Class BootTestsControl
     End Sub
 
     Private Sub SqlPasswordChanged(sender As Object, e As RoutedEventArgs)
-        If SqlSettings Is Nothing Then Return
+        If _loading OrElse SqlSettings Is Nothing Then Return
         SqlSettings.Password = SqlPasswordBox.Password
         SaveSqlSettings()
     End Sub
