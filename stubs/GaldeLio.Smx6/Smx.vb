@@ -13,15 +13,12 @@ Public Class Smx
         RenderDevice = Render
     End Enum
 
-    Public Shared ReadOnly Property IsInitialised As Boolean
-
     Public Shared Sub InitialiseLibrary(mode As DebugMode, sampleRate As UInteger)
-        _IsInitialised = True
         Dbg.Append(mode, $"Smx: library initialised at {sampleRate} Hz")
     End Sub
 
     Public Shared Sub TerminateLibrary()
-        _IsInitialised = False
+        Dbg.Append(DebugMode.Verbose, "Smx: library terminated")
     End Sub
 End Class
 

@@ -71,7 +71,7 @@ namespace NetSparkleUpdater.AssemblyAccessors
 
 namespace NetSparkleUpdater.Configurations
 {
-    /// <summary>The updater's state: the installed version and when the feed was last checked.</summary>
+    /// <summary>The updater's state: the installed version, and where it records when the feed was last checked.</summary>
     public abstract class Configuration
     {
         protected Configuration(IAssemblyAccessor accessor)
@@ -81,7 +81,6 @@ namespace NetSparkleUpdater.Configurations
 
         public IAssemblyAccessor AssemblyAccessor { get; }
         public Version InstalledVersion => new Version(AssemblyAccessor.AssemblyVersion);
-        public DateTime LastCheckTime { get; protected set; }
 
         public abstract void RecordCheck(DateTime utcTime);
     }
@@ -101,7 +100,6 @@ namespace NetSparkleUpdater.Configurations
 
         public override void RecordCheck(DateTime utcTime)
         {
-            LastCheckTime = utcTime;
             try
             {
                 using (var key = Registry.CurrentUser.CreateSubKey(BuildRegistryPath()))
