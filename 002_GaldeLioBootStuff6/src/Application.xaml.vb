@@ -93,7 +93,7 @@ Partial Public Class Application
                 End With
             End If
         Next
-        AppMetrics.TrackEvent("App.Statistics", Nothing, customMetrics)
+        AppMetrics.TrackEvent("App.Statistics", props, customMetrics)
     End Sub
 
     Public Property BootStuffContext As BSContext
