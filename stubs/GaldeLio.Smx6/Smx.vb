@@ -31,11 +31,12 @@ End Class
 ''' <summary>Lists the machine's audio devices of one type.</summary>
 Public Class SmxDeviceEnumerator
 
+    ' Only EnumerateDevices sets them, through their backing fields: it puts a new list in place of
+    ' the old one, so a list already handed out never changes.
     Public Shared ReadOnly Property CaptureDevices As New List(Of SmxDeviceInfo)
     Public Shared ReadOnly Property RenderDevices As New List(Of SmxDeviceInfo)
 
     Public Shared Sub EnumerateDevices(type As Smx.DeviceTypeEnum)
-        Dim list = If(type = Smx.DeviceTypeEnum.Capture, CaptureDevices, RenderDevices)
         Dim found As New List(Of SmxDeviceInfo)
         Try
             If type = Smx.DeviceTypeEnum.Capture Then
@@ -56,10 +57,11 @@ Public Class SmxDeviceEnumerator
         Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
             found.Clear()
         End Try
-        SyncLock list
-            list.Clear()
-            list.AddRange(found)
-        End SyncLock
+        If type = Smx.DeviceTypeEnum.Capture Then
+            _CaptureDevices = found
+        Else
+            _RenderDevices = found
+        End If
     End Sub
 
     Private Class NativeMethods
