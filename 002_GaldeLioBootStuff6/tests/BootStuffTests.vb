@@ -1,5 +1,7 @@
 Imports System.Net
 Imports NetSparkleUpdater
+Imports NetSparkleUpdater.AssemblyAccessors
+Imports NetSparkleUpdater.Configurations
 Imports NetSparkleUpdater.Enums
 Imports NetSparkleUpdater.SignatureVerifiers
 
@@ -32,6 +34,19 @@ Public Class BootStuffTests
         Return address & "appcast.xml"
     End Function
 
+    ''' <summary>Keeps the updater's state where the program's own configuration keeps it.</summary>
+    Private Class UpdatesRegistryConfiguration
+        Inherits RegistryConfiguration
+
+        Public Sub New()
+            MyBase.New(New AssemblyReflectionAccessor(Nothing))
+        End Sub
+
+        Public Overrides Function BuildRegistryPath() As String
+            Return BootStuffShared.SharedHkcuRegistryKey & "\AutoUpdate"
+        End Function
+    End Class
+
     <Fact>
     Public Async Function B1_FirstRunFindsTheTrackOfTheRunningVersionInTheFeed() As Task
         Dim running As New Version(6, 0, 0, 0)
@@ -39,11 +54,11 @@ Public Class BootStuffTests
                    "<item version=""6.1.0.0"" beta=""false"" url=""http://127.0.0.1/setup.exe""/>" &
                    "<item version=""6.0.0.0"" beta=""true"" url=""http://127.0.0.1/setup-beta.exe""/>" &
                    "</appcast>"
-        Using updater As New SparkleUpdater(ServeFeed(feed, 1), New DSAChecker(SecurityMode.Strict, Nothing, "NetSparkle_DSA.pub"))
+        Using updater As New SparkleUpdater(ServeFeed(feed, 1), New DSAChecker(SecurityMode.Strict, Nothing, "NetSparkle_DSA.pub")) With {.Configuration = New UpdatesRegistryConfiguration}
             Assert.Equal(NetSparkleHelper.CheckTrackResultEnum.Beta, Await NetSparkleHelper.CheckForCurrentVersionTrackInAppCast(running, updater))
         End Using
 
-        Using updater As New SparkleUpdater(ServeFeed(feed, 1), New DSAChecker(SecurityMode.Strict, Nothing, "NetSparkle_DSA.pub"))
+        Using updater As New SparkleUpdater(ServeFeed(feed, 1), New DSAChecker(SecurityMode.Strict, Nothing, "NetSparkle_DSA.pub")) With {.Configuration = New UpdatesRegistryConfiguration}
             Assert.Equal(NetSparkleHelper.CheckTrackResultEnum.NotFound, Await NetSparkleHelper.CheckForCurrentVersionTrackInAppCast(New Version(5, 9, 0, 0), updater))
         End Using
     End Function

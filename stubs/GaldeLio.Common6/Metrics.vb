@@ -5,14 +5,7 @@
 Public Class Metrics
 
     Public Class InitMetricsParams
-        Public ReadOnly Property ConnectionString As String
-        Public ReadOnly Property ErrorReportingKey As String
-        Public ReadOnly Property TrackUnhandledExceptions As Boolean
-
         Public Sub New(connectionString As String, errorReportingKey As String, trackUnhandledExceptions As Boolean)
-            Me.ConnectionString = connectionString
-            Me.ErrorReportingKey = errorReportingKey
-            Me.TrackUnhandledExceptions = trackUnhandledExceptions
         End Sub
     End Class
 

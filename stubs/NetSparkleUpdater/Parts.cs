@@ -51,7 +51,7 @@ namespace NetSparkleUpdater.SignatureVerifiers
 
 namespace NetSparkleUpdater.AssemblyAccessors
 {
-    /// <summary>Reads version, product and company from an assembly file (the entry assembly when the path is null).</summary>
+    /// <summary>Reads the version of an assembly file (the entry assembly when the path is null).</summary>
     public class AssemblyReflectionAccessor : IAssemblyAccessor
     {
         private readonly Assembly _assembly;
@@ -64,8 +64,6 @@ namespace NetSparkleUpdater.AssemblyAccessors
         }
 
         public string AssemblyVersion => _assembly.GetName().Version.ToString();
-        public string AssemblyProduct => _assembly.GetCustomAttribute<AssemblyProductAttribute>()?.Product ?? _assembly.GetName().Name;
-        public string AssemblyCompany => _assembly.GetCustomAttribute<AssemblyCompanyAttribute>()?.Company ?? "";
     }
 }
 
@@ -86,17 +84,13 @@ namespace NetSparkleUpdater.Configurations
     }
 
     /// <summary>Keeps the state in the registry, under HKCU at BuildRegistryPath().</summary>
-    public class RegistryConfiguration : Configuration
+    public abstract class RegistryConfiguration : Configuration
     {
         public RegistryConfiguration(IAssemblyAccessor accessor) : base(accessor)
         {
         }
 
-        public virtual string BuildRegistryPath()
-        {
-            var company = string.IsNullOrEmpty(AssemblyAccessor.AssemblyCompany) ? "" : AssemblyAccessor.AssemblyCompany + "\\";
-            return $"Software\\{company}{AssemblyAccessor.AssemblyProduct}\\AutoUpdate";
-        }
+        public abstract string BuildRegistryPath();
 
         public override void RecordCheck(DateTime utcTime)
         {

@@ -14,7 +14,6 @@ using System.Net;
 using System.Net.Http;
 using System.Threading.Tasks;
 using System.Xml.Linq;
-using NetSparkleUpdater.AssemblyAccessors;
 using NetSparkleUpdater.Configurations;
 using NetSparkleUpdater.Enums;
 using NetSparkleUpdater.Events;
@@ -55,7 +54,6 @@ namespace NetSparkleUpdater
     {
         private readonly ISignatureVerifier _signatureVerifier;
         private List<AppCastItem> _latestUpdates = new List<AppCastItem>();
-        private Configuration _configuration;
         private bool _disposed;
 
         public SparkleUpdater(string appCastUrl, ISignatureVerifier signatureVerifier)
@@ -69,12 +67,8 @@ namespace NetSparkleUpdater
         public SecurityProtocolType SecurityProtocolType { get; set; } = SecurityProtocolType.Tls12;
         public IUIFactory UIFactory { get; set; }
 
-        /// <summary>Where the updater keeps its state; by default under HKCU for the entry assembly.</summary>
-        public Configuration Configuration
-        {
-            get => _configuration ?? (_configuration = new RegistryConfiguration(new AssemblyReflectionAccessor(null)));
-            set => _configuration = value;
-        }
+        /// <summary>Where the updater keeps its state; the program sets it.</summary>
+        public Configuration Configuration { get; set; }
 
         public event UpdateDetected UpdateDetected;
         public event CancelEventHandler PreparingToExit;
@@ -128,7 +122,7 @@ namespace NetSparkleUpdater
                 if (tellUser) RunUI(() => UIFactory?.ShowVersionIsUpToDate(installed));
                 return new UpdateInfo(UpdateStatus.UpdateNotAvailable, newer);
             }
-            UpdateDetected?.Invoke(this, new UpdateDetectedEventArgs(newer[0], newer));
+            UpdateDetected?.Invoke(this, new UpdateDetectedEventArgs());
             return new UpdateInfo(UpdateStatus.UpdateAvailable, newer);
         }
 
@@ -178,24 +172,16 @@ namespace NetSparkleUpdater
 
 namespace NetSparkleUpdater.Enums
 {
-    public enum UpdateStatus { UpdateAvailable, UpdateNotAvailable, UserSkipped, CouldNotDetermine }
+    public enum UpdateStatus { UpdateAvailable, UpdateNotAvailable, CouldNotDetermine }
 
     /// <summary>Strict: only a file with a valid signature, checked against a key, is accepted.</summary>
-    public enum SecurityMode { Strict, Unsafe }
+    public enum SecurityMode { Strict }
 }
 
 namespace NetSparkleUpdater.Events
 {
     public class UpdateDetectedEventArgs : EventArgs
     {
-        public UpdateDetectedEventArgs(AppCastItem latestVersion, List<AppCastItem> appCastItems)
-        {
-            LatestVersion = latestVersion;
-            AppCastItems = appCastItems;
-        }
-
-        public AppCastItem LatestVersion { get; }
-        public List<AppCastItem> AppCastItems { get; }
     }
 }
 
@@ -209,8 +195,6 @@ namespace NetSparkleUpdater.Interfaces
     public interface IAssemblyAccessor
     {
         string AssemblyVersion { get; }
-        string AssemblyProduct { get; }
-        string AssemblyCompany { get; }
     }
 
     public interface IUIFactory
