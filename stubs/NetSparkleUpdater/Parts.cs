@@ -86,7 +86,7 @@ namespace NetSparkleUpdater.Configurations
     /// <summary>Keeps the state in the registry, under HKCU at BuildRegistryPath().</summary>
     public abstract class RegistryConfiguration : Configuration
     {
-        public RegistryConfiguration(IAssemblyAccessor accessor) : base(accessor)
+        protected RegistryConfiguration(IAssemblyAccessor accessor) : base(accessor)
         {
         }
 
