@@ -39,7 +39,13 @@ Public Class AutoLogonForm
     Protected Friend Sub OkButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OkButton.Click
         Dim winlogonRegKey As Microsoft.Win32.RegistryKey
 
-        winlogonRegKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", True)
+        Try
+            winlogonRegKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", True)
+        Catch ex As Exception When TypeOf ex Is Security.SecurityException OrElse TypeOf ex Is UnauthorizedAccessException
+            ' Without administrator rights the key cannot be opened for writing: this is said, and
+            ' the form closes as below.
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
 
         If Not winlogonRegKey Is Nothing Then
             ' The save still closes the form even when the key cannot be opened, and nothing is
@@ -50,7 +56,12 @@ Public Class AutoLogonForm
             ' DefaultUserName.
             winlogonRegKey.SetValue("DefaultUserName", UsernameTextbox.Text.Trim(), Microsoft.Win32.RegistryValueKind.String)
             ' All three values are trimmed, so spaces at either end of the password are dropped.
-            winlogonRegKey.SetValue("DefaultPassword", PasswordTextBox.Text.Trim(), Microsoft.Win32.RegistryValueKind.String)
+            ' With automatic logon off, the cleartext password is removed instead of kept.
+            If optYes.Checked Then
+                winlogonRegKey.SetValue("DefaultPassword", PasswordTextBox.Text.Trim(), Microsoft.Win32.RegistryValueKind.String)
+            Else
+                winlogonRegKey.DeleteValue("DefaultPassword", False)
+            End If
             winlogonRegKey.SetValue("DefaultDomainName", DomainTextBox.Text.Trim(), Microsoft.Win32.RegistryValueKind.String)
 
             winlogonRegKey.Close()

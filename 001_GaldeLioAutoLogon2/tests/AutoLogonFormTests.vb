@@ -131,22 +131,32 @@ Public Class AutoLogonFormTests
 
     <Fact>
     Public Sub A5_OkWritesTheTrimmedValuesAndCloses()
-        StoreValues("1", "", "", "")
+        StoreValues("0", "", "", "")
         Dim f = ShowForm()
         f.UsernameTextbox.Text = "  ann "
         f.PasswordTextBox.Text = " secret  "
         f.DomainTextBox.Text = " CORP "
-        f.optNo.Checked = True
+        f.optYes.Checked = True
         f.OkButton.PerformClick()
         Application.DoEvents()
 
         Assert.False(f.Visible)
         Using key = Registry.LocalMachine.OpenSubKey(WinlogonKey)
             Assert.Equal(RegistryValueKind.DWord, key.GetValueKind("AutoAdminLogon"))
-            Assert.Equal(0, key.GetValue("AutoAdminLogon"))
+            Assert.Equal(1, key.GetValue("AutoAdminLogon"))
             Assert.Equal("ann", key.GetValue("DefaultUserName"))
             Assert.Equal("secret", key.GetValue("DefaultPassword"))
             Assert.Equal("CORP", key.GetValue("DefaultDomainName"))
+        End Using
+
+        ' No turns automatic logon off and leaves no cleartext password behind.
+        f = ShowForm()
+        f.optNo.Checked = True
+        f.OkButton.PerformClick()
+        Using key = Registry.LocalMachine.OpenSubKey(WinlogonKey)
+            Assert.Equal(0, key.GetValue("AutoAdminLogon"))
+            Assert.Equal("ann", key.GetValue("DefaultUserName"))
+            Assert.Null(key.GetValue("DefaultPassword"))
         End Using
     End Sub
 End Class
