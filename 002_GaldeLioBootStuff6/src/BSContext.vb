@@ -209,9 +209,9 @@ Public Class BSContext
                      My.Application.SendMetrics(data)
                  End Sub)
 
-        _testTask = Task.Run(Sub() TestLoopAsync(reason, startDelay))
-
+        ' Set before the loop starts, so that its first While check sees it.
         IsRunning = True
+        _testTask = Task.Run(Function() TestLoopAsync(reason, startDelay))
     End Sub
 
 
@@ -237,7 +237,7 @@ Public Class BSContext
         Await Task.CompletedTask
     End Function
 
-    Private Async Sub TestLoopAsync(reason As StartTestsReasonEnum, startDelay As TimeSpan?)
+    Private Async Function TestLoopAsync(reason As StartTestsReasonEnum, startDelay As TimeSpan?) As Task
         ' Nothing, zero or a negative delay all start the checks at once.
         If startDelay.HasValue AndAlso startDelay.Value > TimeSpan.Zero Then Await Task.Delay(startDelay.Value)
 
@@ -319,12 +319,14 @@ Public Class BSContext
                 Exit While
             ElseIf Not PrimarySequence.EnabledActions.Any AndAlso Not (AlternateSequence.IsEnabled AndAlso AlternateSequence.EnabledActions.Any) Then
                 'Exit while loop.  No actions to for either Primary or Alternate. BootStuff waiting for environmental change
-                Await StopAsync(True)
+                ' Not awaited: StopAsync waits for _testTask, which is this loop, and so ends only
+                ' after the Exit While below.
+                StopAsync(True)
                 Exit While
             End If
 
             Await Task.Delay(500)
         End While
-    End Sub
+    End Function
 
 End Class
