@@ -232,7 +232,7 @@ Public Class BSTest
         _isStarted = False
     End Function
 
-    Private Async Sub RunTest()
+    Private Async Function RunTest() As Task
         Dim pinger As Ping = Nothing
         Dim sqlCsSettings As SqlConnectionSettings = Nothing
         Dim audioDevInfo As BSAudioDeviceInfo = Nothing
@@ -364,5 +364,5 @@ Public Class BSTest
         If pinger IsNot Nothing Then pinger.Dispose()
         If evt IsNot Nothing Then evt.Dispose()
 
-    End Sub
+    End Function
 End Class
