@@ -257,7 +257,7 @@ Public Class BSSequence
 
       Try
         StartAction(action)
-      Catch ex As System.ComponentModel.Win32Exception When ex.HResult = &H80004005 ' However, if the process is run as Administrator and the delegate is not, Error 5 access "denied" on the WaitForExit will be thrown.
+      Catch ex As System.ComponentModel.Win32Exception When ex.NativeErrorCode = 5 ' However, if the process is run as Administrator and the delegate is not, Error 5 access "denied" on the WaitForExit will be thrown.
         haveAccessDeniedError = True
       Catch ex As Exception
         _context.WriteToLogFile(String.Format("Error launching action {0}: {1}", action.Path, ex.Message))
@@ -301,7 +301,7 @@ Public Class BSSequence
           ' Exit state is checked only when the process will be watched. Any failure other than
           ' the access error counts as not running, and a fresh process is started instead.
           running = Not proc.HasExited
-        Catch ex As Win32Exception When ex.HResult = &H80004005 ' However, if the process is run as Administrator and the delegate is not, Error 5 access "denied" on the WaitForExit will be thrown.
+        Catch ex As Win32Exception When ex.NativeErrorCode = 5 ' However, if the process is run as Administrator and the delegate is not, Error 5 access "denied" on the WaitForExit will be thrown.
           ' Rethrown so RunActions can decide whether the access error matters.
           Throw
         Catch ex As Exception
@@ -311,7 +311,8 @@ Public Class BSSequence
         End Try
       End If
     End If
-    If proc Is Nothing Then
+    ' A copy that has exited is replaced by a fresh process, as one not found is.
+    If Not running Then
       proc = New Process
       proc.StartInfo.FileName = action.Path
       proc.StartInfo.Arguments = action.CommandLine
@@ -388,7 +389,8 @@ Public Class BSSequence
   End Function
 
   ''' <summary>
-  ''' Async Sub: nothing can reach the caller, so every exception ends the handler quietly.
+  ''' Async Sub: nothing can reach the caller, so every exception ends the handler; only a failed
+  ''' restart is logged.
   ''' </summary>
   Private Async Sub OnProcessExited(sender As Object, e As EventArgs)
 
@@ -430,7 +432,7 @@ Public Class BSSequence
             StartAction(action)
           End If
         Else
-          action.Status = BSAction.ActionStatusEnum.Running
+          action.Status = BSAction.ActionStatusEnum.Closed
         End If
       Else
         action.Status = BSAction.ActionStatusEnum.Closed
@@ -441,6 +443,9 @@ Public Class BSSequence
     Catch ex As ObjectDisposedException
       Exit Sub
     Catch ex As Exception
+      ' A restart that fails (the program is gone, say) is logged, and the action shown closed.
+      _context.WriteToLogFile(String.Format("Error launching action {0}: {1}", action.Path, ex.Message))
+      action.Status = BSAction.ActionStatusEnum.Closed
       Exit Sub
     Finally
       ' Once the action is found, the exited process is always unhooked and disposed; a restart
