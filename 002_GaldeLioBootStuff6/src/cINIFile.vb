@@ -27,7 +27,8 @@ Public Class cINIFile
         Dim value As String = ""
         ___BRDebug.EnterMethod(Section & "," & Key & "," & [Default])
         Dim nl As Integer = 0
-        Dim sb As New System.Text.StringBuilder(256)
+        ' Room for a value as long as a command line can be (32767 characters).
+        Dim sb As New System.Text.StringBuilder(32767)
         nl = NativeMethods.GetPrivateProfileString(Section, Key, [Default], sb, sb.Capacity, _Filename)
         ___BRDebug.Append("Read " & nl.ToString & " chars, error code : " & NativeMethods.GetLastError.ToString)
         If nl > 0 Then
@@ -78,7 +79,8 @@ Public Class cINIFile
         Dim lpReturnedString As IntPtr
         Const asize As Integer = 10000
         Dim c As Char
-        lpReturnedString = Marshal.AllocHGlobal(asize * Marshal.SizeOf(c))
+        ' The wide API writes two bytes a character (Marshal.SizeOf of a Char gives 1).
+        lpReturnedString = Marshal.AllocHGlobal(asize * 2)
         Dim i As Integer
         For i = 0 To NativeMethods.GetPrivateProfileSection(Section, lpReturnedString, asize, _Filename) * 2 - 1
             value &= Convert.ToChar(Marshal.ReadByte(lpReturnedString, i))
@@ -90,7 +92,7 @@ Public Class cINIFile
         Return value
     End Function
     Private Sub Flush()
-        NativeMethods.WritePrivateProfileString(0, 0, 0, "")
+        NativeMethods.WritePrivateProfileString(Nothing, Nothing, Nothing, _Filename)
     End Sub
     Sub New(ByVal Filename As String)
         _Filename = Filename
