@@ -71,16 +71,19 @@ Public Class BSIcons
 
         ElseIf File.Exists(path) Then
             ' extract the EXE or DLL icon
-            Dim large As Integer
-            Dim small As Integer
+            Dim large As IntPtr
+            Dim small As IntPtr
             NativeMethods.ExtractIcon(path, 0, large, small, 1)
 
-            large = If(large <> 0, large, small)
+            large = If(large <> IntPtr.Zero, large, small)
 
-            If large <> 0 Then
+            If large <> IntPtr.Zero Then
                 ' extraction succeeded
-                Dim isSource As ImageSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(New IntPtr(large), Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
+                Dim isSource As ImageSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(large, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
                 isSource.Freeze()
+                ' The bitmap holds its own copy, so both extracted handles are freed.
+                NativeMethods.DestroyIcon(large)
+                If small <> large Then NativeMethods.DestroyIcon(small)
 
                 _extIcons.Add(path, isSource)
 

@@ -99,7 +99,9 @@ Public Class BootStuffShared
         ''' <param name="phiconSmall">Pointer to a variable that consists of, or points to, a 16x16 icon handle.  These icons are best used on 16-bit graphic subsystems; though 32-bit graphic subsystems can scale up 16x16 icons.</param>
         ''' <param name="nIcons">Number of icons to be extracted, at maximum.</param>
         ''' <returns>If nIconIndex = -1 then the return value is the count of icons in the specified binary file.  If the <c>nIconIndex</c> value >= 0, and this function is successful, the return value is the icon handle that was extracted. If the function fails, the return value is zero and won't provide any useful handles for icons.</returns>
-        Public Declare Ansi Function ExtractIcon Lib "shell32.dll" Alias "ExtractIconExA" (ByVal lpszFile As String, ByVal nIconIndex As Integer, ByRef phiconLarge As Integer, ByRef phiconSmall As Integer, ByVal nIcons As Integer) As Integer
+        Public Declare Ansi Function ExtractIcon Lib "shell32.dll" Alias "ExtractIconExA" (ByVal lpszFile As String, ByVal nIconIndex As Integer, ByRef phiconLarge As IntPtr, ByRef phiconSmall As IntPtr, ByVal nIcons As Integer) As Integer
+        ''' <summary>Frees an icon handle that ExtractIcon gave.</summary>
+        Public Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
     End Class
 
 End Class
