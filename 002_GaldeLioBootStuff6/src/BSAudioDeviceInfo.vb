@@ -14,8 +14,8 @@ Public Class BSAudioDeviceInfo
     Me.DeviceId = id
   End Sub
 
-  Public Overloads Function Equals(obj As Object) As Boolean
-    Return IsEquals(DirectCast(obj, BSAudioDeviceInfo))
+  Public Overrides Function Equals(obj As Object) As Boolean
+    Return IsEquals(TryCast(obj, BSAudioDeviceInfo))
   End Function
 
   Private Overloads Function Equals(other As BSAudioDeviceInfo) As Boolean Implements IEquatable(Of BSAudioDeviceInfo).Equals

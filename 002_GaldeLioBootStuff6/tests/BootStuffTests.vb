@@ -7,7 +7,7 @@ Imports NetSparkleUpdater.SignatureVerifiers
 
 ''' <summary>
 ''' BootStuff 6's own classes that run under Mono without WPF, through the built exe: B1's first-run
-''' update track, and B8's lookup of where AutoLogon 2 is installed.
+''' update track, B7's audio device match, and B8's lookup of where AutoLogon 2 is installed.
 ''' </summary>
 Public Class BootStuffTests
 
@@ -62,6 +62,16 @@ Public Class BootStuffTests
             Assert.Equal(NetSparkleHelper.CheckTrackResultEnum.NotFound, Await NetSparkleHelper.CheckForCurrentVersionTrackInAppCast(New Version(5, 9, 0, 0), updater))
         End Using
     End Function
+
+    <Fact>
+    Public Sub B7_AudioDeviceMatchesByNamePrefixOrIdWhereItIsComparedAsAnObject()
+        ' As a bound ComboBox compares its items: through Object.Equals.
+        Dim listed As Object = New BSAudioDeviceInfo("Speakers (USB Audio)", "{0.0.0.1}")
+        Assert.True(listed.Equals(New BSAudioDeviceInfo("speakers", Nothing)))
+        Assert.True(listed.Equals(New BSAudioDeviceInfo("Headphones", "{0.0.0.1}")))
+        Assert.False(listed.Equals(New BSAudioDeviceInfo("Headphones", "{0.0.0.2}")))
+        Assert.False(listed.Equals("Speakers"))
+    End Sub
 
     <Fact>
     Public Sub B8_AutoLogonLocationIsReadFromTheRegistryElseTheDefault()
