@@ -103,10 +103,14 @@ Namespace My
                     Else
                         s_WindowBeingCreated = New Global.System.Collections.Hashtable()
                     End If
-                    ' Marks the type before New T() runs, so the check above can detect re-entry
-                    ' from the constructor.
+                    ' Marks the type while New T() runs, so the check above can detect re-entry
+                    ' from the constructor; the mark is removed once it has run.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return Instance
                 End If
