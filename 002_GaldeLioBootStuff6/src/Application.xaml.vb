@@ -335,6 +335,7 @@ Partial Public Class Application
             DispatchService.Invoke(Sub() Me.MainWindow.Close())
             Await ShutdownApplicationAsync()
         Catch ex As Exception
+            ___BRDebug.AppendException2(ex)
         End Try
         ' Shutdown is sent to the UI thread and runs even if closing or cleanup threw.
         Await Dispatcher.InvokeAsync(Sub() Shutdown())

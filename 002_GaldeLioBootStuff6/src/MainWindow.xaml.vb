@@ -64,7 +64,7 @@ Public Class MainWindow
                     _SparkleHandler.ShowUpdateNeededUI(False)
             End Select
         Catch ex As Exception
-
+            ReportError("checking for updates", ex, False)
         End Try
     End Sub
 
@@ -185,6 +185,8 @@ Public Class MainWindow
     Private Function GetLogFiles() As List(Of LogFile)
 
         Dim res As List(Of LogFile)
+        ' A blank or missing log folder holds no log files.
+        If Not Directory.Exists(_Context.Settings.LogLocation) Then Return New List(Of LogFile)
 
         Using New WaitCursor
 
