@@ -66,7 +66,8 @@ Public Class HttpController
         Dim handler = New HttpClientHandler()
         If allowInvalidCertificates Then
             handler.ClientCertificateOptions = ClientCertificateOption.Manual
-            handler.ServerCertificateCustomValidationCallback = Function(request, cert, chain, policyErrors) True
+            ' The server's certificate is still checked: one with any policy error is refused.
+            handler.ServerCertificateCustomValidationCallback = Function(request, cert, chain, policyErrors) policyErrors = Net.Security.SslPolicyErrors.None
         End If
         Return New HttpClient(New DnsRefreshingHandler(handler))
 
