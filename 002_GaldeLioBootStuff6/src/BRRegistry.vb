@@ -338,6 +338,9 @@ Friend NotInheritable Class BRRegistry
             Catch ex As Security.SecurityException : Return ReturnCode.SecurityError
             Catch ex As UnauthorizedAccessException : Return ReturnCode.Unauthorised
             Catch ex As Exception : Return ReturnCode.OtherError
+            Finally
+                ' Using took key while it was still Nothing, so the opened key is closed here.
+                key?.Dispose()
             End Try
         End Using
         Return ReturnCode.OK

@@ -40,8 +40,8 @@ Public Class BSAction
 
     Private _Icon As ImageSource
     ''' <summary>
-    ''' This is worked out on first read from Path and then kept. It is never written to JSON,
-    ''' so after loading it is built again from the saved Path.
+    ''' This is worked out on first read from Path and then kept until Path changes. It is never
+    ''' written to JSON, so after loading it is built again from the saved Path.
     ''' </summary>
     <Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property Icon As ImageSource
@@ -102,7 +102,9 @@ Public Class BSAction
                 If _Path IsNot Nothing AndAlso File.Exists(Path) AndAlso String.IsNullOrWhiteSpace(DisplayName) Then
                     DisplayName = System.IO.Path.GetFileName(_Path)
                 End If
+                _Icon = Nothing
                 NotifyPropertyChanged("Path")
+                NotifyPropertyChanged("Icon")
             End If
         End Set
     End Property

@@ -419,6 +419,8 @@ Public Class BSSettings
                 value.AdditionalParameters = key.GetValue("AdditionalParameters", Nothing)
             End Using
         Catch ex As Exception
+            ' A missing key (or any failure to read it) gives no settings, not empty ones.
+            value = Nothing
         End Try
         If value IsNot Nothing Then
             Return JsonConvert.SerializeObject(value)
