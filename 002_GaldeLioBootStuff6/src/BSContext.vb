@@ -216,7 +216,9 @@ Public Class BSContext
 
 
     Public Async Function StopAsync(reset As Boolean) As Task
-        ' Clearing IsRunning first ends the test loop at its next While check.
+        ' Clearing IsRunning first ends the test loop at its next While check. The loop running now
+        ' is the one waited for below, even if a new start replaces _testTask meanwhile.
+        Dim testTask = _testTask
         IsRunning = False
         IsTesting = False
         'Reset sequences to get rid of delayed actions
@@ -224,7 +226,7 @@ Public Class BSContext
         Await AlternateSequence.ResetAsync
 
         'Wait until test loop has stopped
-        Await _testTask
+        Await testTask
 
         If reset Then Await ResetAsync()
     End Function
