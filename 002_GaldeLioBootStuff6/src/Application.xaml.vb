@@ -49,21 +49,21 @@ Partial Public Class Application
         End With
         ' Pass 1 reads the primary sequence and pass 2 the alternate; the distinct key prefixes
         ' keep Dictionary.Add from throwing on duplicate keys.
-        For testNo As Integer = 1 To 2
-            Dim s As BSSequence
-            If testNo = 1 Then
-                s = BootStuffContext.PrimarySequence
+        For seq As Integer = 1 To 2
+            Dim sequence As BSSequence
+            If seq = 1 Then
+                sequence = BootStuffContext.PrimarySequence
             Else
-                s = BootStuffContext.AlternateSequence
+                sequence = BootStuffContext.AlternateSequence
             End If
-            If s.IsEnabled Then
+            If sequence.IsEnabled Then
                 Dim testSeq As String
-                If testNo = 1 Then
+                If seq = 1 Then
                     testSeq = "primaryTest"
                 Else
                     testSeq = "alternateTest"
                 End If
-                With s
+                With sequence
                     If .PingTest.IsEnabled Then
                         customMetrics.Add(testSeq & ".ping.enabled", -1)
                     End If
@@ -171,14 +171,14 @@ Partial Public Class Application
             Shutdown(ExitCodesEnum.AlreadyRunning)
         Else
             'Init app metrics
-            AppMetrics.InitializeApplication(New Metrics.InitMetricsParams("InstrumentationKey=YOUR_INSTRUMENTATION_KEY;IngestionEndpoint=https://uksouth-1.in.applicationinsights.azure.com/;LiveEndpoint=https://uksouth.livediagnostics.monitor.azure.com/",
-                                                                           "YOUR_RAYGUN_API_KEY", True))
+            AppMetrics.InitializeApplication(New Metrics.InitMetricsParams(BootStuffShared.BS_APPINSIGHTS_CONNSTRING,
+                                                                           BootStuffShared.BS_RAYGUN_ID, True))
             Metrics.SetRaygunUserId(My.Computer.Name)
             'Do some app startup stuff
-            Dim z = Await StartApplicationAsync()
+            Dim exitCode = Await StartApplicationAsync()
             ' A non-zero code aborts start-up and becomes the process exit code; Ok (0) continues.
-            If z Then
-                Shutdown(z)
+            If exitCode Then
+                Shutdown(exitCode)
             Else
                 My.Application.AppMetrics.ApplicationStartupFinished()
                 'Setup the updates handler
