@@ -11,8 +11,8 @@ Imports GaldeLio.Smx6
 Public Class BSSettings
     Implements INotifyPropertyChanged
 
-    Private _SettingsFile As String = IO.Path.Combine(GetLocalFilesDirectory("Profile1"), "BootStuff v6", "BootStuffv6.xml")
-    Private _LegacyIniFile As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "PrinoVik", "BootStuff v1", "Settings.ini") ' Legacy INI file location
+    Private _SettingsFile As String = IO.Path.Combine(GetLocalFilesDirectory("Profile1"), "BootStuff v6", BootStuffShared.BS_XML_FILENAME)
+    Private _LegacyIniFile As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "PrinoVik", "BootStuff v1", BootStuffShared.BS_LEGACY_INI_FILENAME) ' Legacy INI file location
     Private _Context As BSContext
 
     Public Sub New(ByVal context As BSContext)
@@ -90,13 +90,13 @@ Public Class BSSettings
                             End Try
                             Dim existingDevice As New BSAudioDeviceInfo(sequence.AudioInTest.Data, Nothing)
                             ' Try to confirm that the device still exists (and get the new ID in case it has changed)
-                            For Each captureDevie In SmxDeviceEnumerator.CaptureDevices
+                            For Each captureDevice In SmxDeviceEnumerator.CaptureDevices
                                 ' The match is a case-insensitive prefix test, so a stored
                                 ' name matches any current device whose name starts with it.
                                 ' If several devices match, the last one in the list wins.
-                                If captureDevie.Name.StartsWith(existingDevice.Name, StringComparison.InvariantCultureIgnoreCase) Then
-                                    existingDevice.Name = captureDevie.Name
-                                    existingDevice.DeviceId = captureDevie.Id
+                                If captureDevice.Name.StartsWith(existingDevice.Name, StringComparison.InvariantCultureIgnoreCase) Then
+                                    existingDevice.Name = captureDevice.Name
+                                    existingDevice.DeviceId = captureDevice.Id
                                 End If
                             Next
                             ' Data is always left as JSON of the device info, whatever form
@@ -124,7 +124,7 @@ Public Class BSSettings
                     End Select
                 Next
                 ' Legacy actions -------------------------------------------------------------------
-                Dim count As Integer = Math.Min(iniFile.ReadInteger("General", ActionSection & "Count", 0), 99)
+                Dim count As Integer = Math.Min(iniFile.ReadInteger("General", ActionSection & "Count", 0), BootStuffShared.BS_MAX_ACTIONS)
                 For actionIndex As Integer = 1 To count
                     Dim action As New BSAction
                     ' Keys look like "PrimaryAction1Name". The invariant string keeps the

@@ -258,7 +258,7 @@ Public Class MainWindow
 
     Private Sub ShowVersionInfo()
 
-        Dim versionFile As String = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly.Location), "Docs", "BootStuff6VersionHistory.html")
+        Dim versionFile As String = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly.Location), "Docs", BootStuffShared.BS_VERSION_HISTORY_FILENAME)
 
         If CheckFileExists(versionFile) Then
 
