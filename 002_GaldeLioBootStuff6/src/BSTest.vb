@@ -308,10 +308,10 @@ Public Class BSTest
                 Case TestTypeEnum.WaveOutDev, TestTypeEnum.WaveInDev
                     Await Task.Delay(500)
                     If Me.TestType = TestTypeEnum.WaveInDev Then
-                        SmxDeviceEnumerator.EnumerateDevices(Smx.DeviceTypeEnum.CaptureDevice)
+                        SmxDeviceEnumerator.EnumerateDevices(Smx.DeviceTypeEnum.Capture)
                         allDevices = SmxDeviceEnumerator.CaptureDevices
                     Else
-                        SmxDeviceEnumerator.EnumerateDevices(Smx.DeviceTypeEnum.RenderDevice)
+                        SmxDeviceEnumerator.EnumerateDevices(Smx.DeviceTypeEnum.Render)
                         allDevices = SmxDeviceEnumerator.RenderDevices
                     End If
                     ' Data is first read as BSAudioDeviceInfo JSON. If that fails, the whole

@@ -229,7 +229,7 @@ Public Class TestsActionsWindow
     ''' </summary>
     Private Sub EnumWaveInDevs()
 
-        SmxDeviceEnumerator.EnumerateDevices(SMX.DeviceTypeEnum.Capture)
+        SmxDeviceEnumerator.EnumerateDevices(Smx.DeviceTypeEnum.Capture)
         If SmxDeviceEnumerator.CaptureDevices Is Nothing Then
             _AudioInDevices = Nothing
             Exit Sub
@@ -243,7 +243,7 @@ Public Class TestsActionsWindow
     ''' when no render collection is returned.
     ''' </summary>
     Private Sub EnumWaveOutDevs()
-        SmxDeviceEnumerator.EnumerateDevices(SMX.DeviceTypeEnum.Render)
+        SmxDeviceEnumerator.EnumerateDevices(Smx.DeviceTypeEnum.Render)
         If SmxDeviceEnumerator.RenderDevices Is Nothing Then
             _AudioOutDevices = Nothing
             Exit Sub

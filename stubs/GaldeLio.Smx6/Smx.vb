@@ -9,8 +9,6 @@ Public Class Smx
     Public Enum DeviceTypeEnum
         Capture
         Render
-        CaptureDevice = Capture
-        RenderDevice = Render
     End Enum
 
     Public Shared Sub InitialiseLibrary(mode As DebugMode, sampleRate As UInteger)
