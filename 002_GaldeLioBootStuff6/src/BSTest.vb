@@ -331,8 +331,7 @@ Public Class BSTest
                             dev.Name.StartsWith(audioDevInfo.Name, StringComparison.InvariantCultureIgnoreCase) Then
                             ' Leaving the loop here does not set success. A match sets Succeeded
                             ' directly, unless cancellation has been requested.
-                            If Me.CancellationTokenSource.IsCancellationRequested Then
-                            Else
+                            If Not Me.CancellationTokenSource.IsCancellationRequested Then
                                 Me.Status = StatusEnum.Succeeded
                             End If
                             Exit Do
