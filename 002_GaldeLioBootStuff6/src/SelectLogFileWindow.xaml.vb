@@ -34,14 +34,14 @@ Public Class SelectLogFileWindow
         End Set
     End Property
 
-    Private _LogFile As LogFile
+    Private _SelectedLogFile As LogFile
     Public Property SelectedLogFile As LogFile
         Get
-            Return _LogFile
+            Return _SelectedLogFile
         End Get
         Set(value As LogFile)
-            If _LogFile Is Nothing OrElse Not _LogFile.Equals(value) Then
-                _LogFile = value
+            If _SelectedLogFile Is Nothing OrElse Not _SelectedLogFile.Equals(value) Then
+                _SelectedLogFile = value
                 NotifyPropertyChanged("SelectedLogFile")
             End If
         End Set
