@@ -33,29 +33,29 @@ Public Class BSIcons
 
         _extIcons = New Dictionary(Of String, ImageSource)
 
-        Dim isBat As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/bat.png"))
-        isBat.Freeze()
-        _extIcons.Add(".bat", isBat)
+        Dim batIcon As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/bat.png"))
+        batIcon.Freeze()
+        _extIcons.Add(".bat", batIcon)
 
-        Dim isCmd As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/cmd.png"))
-        isCmd.Freeze()
-        _extIcons.Add(".cmd", isCmd)
+        Dim cmdIcon As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/cmd.png"))
+        cmdIcon.Freeze()
+        _extIcons.Add(".cmd", cmdIcon)
 
-        Dim isCom As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/com.png"))
-        isCom.Freeze()
-        _extIcons.Add(".com", isCom)
+        Dim comIcon As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/com.png"))
+        comIcon.Freeze()
+        _extIcons.Add(".com", comIcon)
 
-        Dim isScp As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/scp.png"))
-        isScp.Freeze()
-        _extIcons.Add(".scp", isScp)
+        Dim scpIcon As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/scp.png"))
+        scpIcon.Freeze()
+        _extIcons.Add(".scp", scpIcon)
 
-        Dim isVbs As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/vbs.png"))
-        isVbs.Freeze()
-        _extIcons.Add(".vbs", isVbs)
+        Dim vbsIcon As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/vbs.png"))
+        vbsIcon.Freeze()
+        _extIcons.Add(".vbs", vbsIcon)
 
-        Dim isExc As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/exclamation.png"))
-        isExc.Freeze()
-        _extIcons.Add("NotFound", isExc)
+        Dim notFoundIcon As New BitmapImage(New Uri("pack://application:,,,/Resources/Images/ActionIcons/exclamation.png"))
+        notFoundIcon.Freeze()
+        _extIcons.Add("NotFound", notFoundIcon)
     End Sub
 
     Public Shared Function GetIconForAppPath(path As String) As ImageSource
@@ -79,15 +79,15 @@ Public Class BSIcons
 
             If large <> IntPtr.Zero Then
                 ' extraction succeeded
-                Dim isSource As ImageSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(large, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
-                isSource.Freeze()
+                Dim appIcon As ImageSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(large, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
+                appIcon.Freeze()
                 ' The bitmap holds its own copy, so both extracted handles are freed.
                 NativeMethods.DestroyIcon(large)
                 If small <> large Then NativeMethods.DestroyIcon(small)
 
-                _extIcons.Add(path, isSource)
+                _extIcons.Add(path, appIcon)
 
-                Return isSource
+                Return appIcon
 
             Else
                 ' couldn't extract icon
