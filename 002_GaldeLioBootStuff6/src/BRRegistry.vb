@@ -88,17 +88,17 @@ Friend NotInheritable Class BRRegistry
     ''' </summary>
     Public Shared Function ReadString(root As HiveConstants, subKey As String, valueName As String, [default] As String, view As Microsoft.Win32.RegistryView) As String
         Try
-            Dim hsk As Microsoft.Win32.RegistryHive
+            Dim baseHive As Microsoft.Win32.RegistryHive
             Select Case root
-                Case HiveConstants.HKEY_CLASSES_ROOT : hsk = Microsoft.Win32.RegistryHive.ClassesRoot
-                Case HiveConstants.HKEY_CURRENT_USER : hsk = Microsoft.Win32.RegistryHive.CurrentUser
-                Case HiveConstants.HKEY_LOCAL_MACHINE : hsk = Microsoft.Win32.RegistryHive.LocalMachine
-                Case HiveConstants.HKEY_USERS : hsk = Microsoft.Win32.RegistryHive.Users
-                Case HiveConstants.HKEY_PERFORMANCE_DATA : hsk = Microsoft.Win32.RegistryHive.PerformanceData
+                Case HiveConstants.HKEY_CLASSES_ROOT : baseHive = Microsoft.Win32.RegistryHive.ClassesRoot
+                Case HiveConstants.HKEY_CURRENT_USER : baseHive = Microsoft.Win32.RegistryHive.CurrentUser
+                Case HiveConstants.HKEY_LOCAL_MACHINE : baseHive = Microsoft.Win32.RegistryHive.LocalMachine
+                Case HiveConstants.HKEY_USERS : baseHive = Microsoft.Win32.RegistryHive.Users
+                Case HiveConstants.HKEY_PERFORMANCE_DATA : baseHive = Microsoft.Win32.RegistryHive.PerformanceData
                 Case Else : Return [default]
             End Select
 
-            Using regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(hsk, view)
+            Using regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(baseHive, view)
                 Using rks As Microsoft.Win32.RegistryKey = regKey.OpenSubKey(subKey)
                     If rks Is Nothing Then Return [default]
                     Return CStr(rks.GetValue(valueName, [default]))
@@ -366,8 +366,7 @@ Friend NotInheritable Class BRRegistry
             If hive Is Nothing Then Return Nothing
             Using key As Microsoft.Win32.RegistryKey = hive.OpenSubKey(parentKey)
                 If key Is Nothing Then Return New List(Of String)
-                Dim sa As String() = key.GetSubKeyNames()
-                Return New List(Of String)(sa)
+                Return New List(Of String)(key.GetSubKeyNames())
             End Using
         Catch ex As Exception
             Return Nothing
