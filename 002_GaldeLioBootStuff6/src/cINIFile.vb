@@ -78,15 +78,13 @@ Public Class cINIFile
         Dim value As String = ""
         Dim lpReturnedString As IntPtr
         Const asize As Integer = 10000
-        Dim c As Char
         ' The wide API writes two bytes a character (Marshal.SizeOf of a Char gives 1).
         lpReturnedString = Marshal.AllocHGlobal(asize * 2)
         Dim i As Integer
         For i = 0 To NativeMethods.GetPrivateProfileSection(Section, lpReturnedString, asize, _Filename) * 2 - 1
             value &= Convert.ToChar(Marshal.ReadByte(lpReturnedString, i))
         Next
-        Dim ba(asize * 2 * Marshal.SizeOf(c)) As Byte
-        ba = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.ASCII, System.Text.Encoding.Default.GetBytes(value))
+        Dim ba As Byte() = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.ASCII, System.Text.Encoding.Default.GetBytes(value))
         value = System.Text.Encoding.Default.GetString(ba)
         Marshal.FreeHGlobal(lpReturnedString)
         Return value
