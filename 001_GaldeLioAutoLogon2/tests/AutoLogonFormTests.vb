@@ -1,5 +1,6 @@
 ''' <summary>
-''' Jobs A1-A5 through AutoLogonForm as the program shows it, against the Winlogon key in HKLM
+''' What the form does (show, Yes/No, domain split, select on entry, OK) through AutoLogonForm as the
+''' program shows it, against the Winlogon key in HKLM
 ''' (under Mono: /etc/mono/registry/LocalMachine). One class, so the tests never run at once.
 ''' </summary>
 Public Class AutoLogonFormTests
@@ -54,7 +55,7 @@ Public Class AutoLogonFormTests
     End Sub
 
     <Fact>
-    Public Sub A1_ShowsStoredValues()
+    Public Sub ShowsStoredValues()
         StoreValues("0", "ann", "secret", "CORP")
         Dim f = ShowForm()
         Assert.True(f.optNo.Checked)
@@ -72,7 +73,7 @@ Public Class AutoLogonFormTests
     End Sub
 
     <Fact>
-    Public Sub A1_WithNoKeyChoosesYesAndLeavesFieldsBlank()
+    Public Sub WithNoKeyChoosesYesAndLeavesFieldsBlank()
         If _keyExisted Then Registry.LocalMachine.DeleteSubKeyTree(WinlogonKey)
         Dim f = ShowForm()
         Assert.True(f.optYes.Checked)
@@ -82,7 +83,7 @@ Public Class AutoLogonFormTests
     End Sub
 
     <Fact>
-    Public Sub A2_NoDisablesAndGreysTheFieldsAndYesEnablesThem()
+    Public Sub NoDisablesAndGreysTheFieldsAndYesEnablesThem()
         StoreValues("1", "ann", "secret", "CORP")
         Dim f = ShowForm()
         f.optNo.Checked = True
@@ -99,7 +100,7 @@ Public Class AutoLogonFormTests
     End Sub
 
     <Fact>
-    Public Sub A3_DomainIsSplitFromUsernameOnlyWhileDomainIsBlank()
+    Public Sub DomainIsSplitFromUsernameOnlyWhileDomainIsBlank()
         StoreValues("1", "", "", "")
         Dim f = ShowForm()
         MoveFocus(f.UsernameTextbox)
@@ -117,7 +118,7 @@ Public Class AutoLogonFormTests
     End Sub
 
     <Fact>
-    Public Sub A4_EnteringAFieldSelectsItsText()
+    Public Sub EnteringAFieldSelectsItsText()
         StoreValues("1", "ann", "secret", "CORP")
         Dim f = ShowForm()
         For Each box In {f.UsernameTextbox, f.PasswordTextBox, f.DomainTextBox}
@@ -130,7 +131,7 @@ Public Class AutoLogonFormTests
     End Sub
 
     <Fact>
-    Public Sub A5_OkWritesTheTrimmedValuesAndCloses()
+    Public Sub OkWritesTheTrimmedValuesAndCloses()
         StoreValues("0", "", "", "")
         Dim f = ShowForm()
         f.UsernameTextbox.Text = "  ann "

@@ -6,8 +6,9 @@ Imports NetSparkleUpdater.Enums
 Imports NetSparkleUpdater.SignatureVerifiers
 
 ''' <summary>
-''' BootStuff 6's own classes that run under Mono without WPF, through the built exe: B1's first-run
-''' update track, B7's audio device match, and B8's lookup of where AutoLogon 2 is installed.
+''' BootStuff 6's own classes that run under Mono without WPF, through the built exe: the first-run
+''' update track, the audio device match of Tests and Actions, and Options' lookup of where AutoLogon 2
+''' is installed.
 ''' </summary>
 Public Class BootStuffTests
 
@@ -48,7 +49,7 @@ Public Class BootStuffTests
     End Class
 
     <Fact>
-    Public Async Function B1_FirstRunFindsTheTrackOfTheRunningVersionInTheFeed() As Task
+    Public Async Function FirstRunFindsTheTrackOfTheRunningVersionInTheFeed() As Task
         Dim running As New Version(6, 0, 0, 0)
         Dim feed = "<appcast>" &
                    "<item version=""6.1.0.0"" beta=""false"" url=""http://127.0.0.1/setup.exe""/>" &
@@ -64,7 +65,7 @@ Public Class BootStuffTests
     End Function
 
     <Fact>
-    Public Sub B7_AudioDeviceMatchesByNamePrefixOrIdWhereItIsComparedAsAnObject()
+    Public Sub AudioDeviceMatchesByNamePrefixOrIdWhereItIsComparedAsAnObject()
         ' As a bound ComboBox compares its items: through Object.Equals.
         Dim listed As Object = New BSAudioDeviceInfo("Speakers (USB Audio)", "{0.0.0.1}")
         Assert.True(listed.Equals(New BSAudioDeviceInfo("speakers", Nothing)))
@@ -74,7 +75,7 @@ Public Class BootStuffTests
     End Sub
 
     <Fact>
-    Public Sub B8_AutoLogonLocationIsReadFromTheRegistryElseTheDefault()
+    Public Sub AutoLogonLocationIsReadFromTheRegistryElseTheDefault()
         Const key As String = "SOFTWARE\PrinoVik\Utils\AutoLogon v2"
         Assert.Equal("", BRRegistry.ReadString(BRRegistry.HiveConstants.HKEY_LOCAL_MACHINE, key, "AppLocation", ""))
         Try
