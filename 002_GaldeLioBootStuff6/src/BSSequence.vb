@@ -287,13 +287,11 @@ Public Class BSSequence
   End Sub
 
   Private Sub StartAction(action As BSAction)
-    Dim mode As DebugMode = DebugMode.AutoRestart
-    ___BRDebug.Append2(mode, String.Format("Launching action: {0} {1}", action.Path, action.CommandLine))
+    ___BRDebug.Append2(DebugMode.AutoRestart, String.Format("Launching action: {0} {1}", action.Path, action.CommandLine))
 
-    Dim proc As Process = Nothing
     ' An already running copy with the same file name and arguments is adopted instead of starting
     ' a duplicate.
-    proc = BootStuffShared.FindFirstRunningProcessWithArgs(System.IO.Path.GetFileName(action.Path), action.CommandLine)
+    Dim proc As Process = BootStuffShared.FindFirstRunningProcessWithArgs(System.IO.Path.GetFileName(action.Path), action.CommandLine)
     Dim running As Boolean = proc IsNot Nothing
     If running Then
       If action.AutoRestart OrElse action.WaitForEnd Then
