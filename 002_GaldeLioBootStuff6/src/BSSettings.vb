@@ -249,12 +249,12 @@ Public Class BSSettings
                 End If
             Next
 
-            Dim s As String = ReadSettingFromXml(xml, "updatesSettings", Nothing)
+            Dim updatesJson As String = ReadSettingFromXml(xml, "updatesSettings", Nothing)
             ' VB compares Nothing as equal to an empty string, so both are skipped here.
-            If s > "" Then
+            If updatesJson > "" Then
                 Try
                     ' If deserialising fails, UpdatesSettings keeps its previous value.
-                    UpdatesSettings = JsonConvert.DeserializeObject(Of GaldeLio.Common6.Updates.UpdatesSettings)(s)
+                    UpdatesSettings = JsonConvert.DeserializeObject(Of GaldeLio.Common6.Updates.UpdatesSettings)(updatesJson)
                 Catch ex As Exception
                     ' Failed to deserialize, maybe changes to the data structure?
                 End Try
