@@ -40,9 +40,7 @@ Public Class OptionsWindow
 
         w.Owner = Me
 
-        Dim newDialogResult As Boolean? = w.ShowDialog()
-
-        If newDialogResult = True Then
+        If w.ShowDialog() = True Then
             Settings.Password = GetMD5CheckSum(w.NewPasswordBox.Password)
             NotifyPropertyChanged("PasswordText")
         End If
