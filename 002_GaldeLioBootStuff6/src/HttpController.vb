@@ -31,12 +31,10 @@ Public Class HttpController
 
     Public Shared Function GetCustomHttpClient(timeout As TimeSpan) As HttpClient
         SyncLock CustomTimeoutInstancesLock
-            Dim cust As HttpClient
             If CustomTimeoutHttpClients.ContainsKey(timeout) Then
-                cust = CustomTimeoutHttpClients.Item(timeout)
-                Return cust
+                Return CustomTimeoutHttpClients.Item(timeout)
             End If
-            cust = CreateHttpClient()
+            Dim cust As HttpClient = CreateHttpClient()
             cust.Timeout = timeout
             Try
                 CustomTimeoutHttpClients.Add(timeout, cust)
@@ -51,12 +49,8 @@ Public Class HttpController
             If _CustomAnySSLHttpClient IsNot Nothing Then
                 Return _CustomAnySSLHttpClient
             End If
-            Dim cust As HttpClient = CreateHttpClient(True)
-            Try
-                _CustomAnySSLHttpClient = cust
-            Catch ex As Exception
-            End Try
-            Return cust
+            _CustomAnySSLHttpClient = CreateHttpClient(True)
+            Return _CustomAnySSLHttpClient
         End SyncLock
     End Function
 
