@@ -72,8 +72,8 @@ Public Class BSSequence
       If Not Me._IsPrimary.Equals(value) Then
         Me._IsPrimary = value
         ' Every test follows the sequence's primary flag.
-        For Each x In Me._Tests
-          x.Primary = Me._IsPrimary
+        For Each test In Me._Tests
+          test.Primary = Me._IsPrimary
         Next
         NotifyPropertyChanged("IsPrimary")
       End If
